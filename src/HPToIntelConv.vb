@@ -23,9 +23,18 @@ Module HPToIntelConv
     Private Const VALUE_OFFSET As Short = 48 ' VB version of character 0  
     Private Const YMD_STR_FMT As String = "########" ' FORMAT PATTERN to be used for conversion from Non-Delimited pattern to default pattern
 
-    Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Decimal, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef source As String, ByVal NumBytes As Integer)
-    Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Short, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef source As String, ByVal NumBytes As Integer)
-    Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.AnsiBStr)> ByRef source As String, ByVal NumBytes As Integer)
+    ' Each CopyMemory reads the field's first bytes, as many as Destination holds (the NumBytes its
+    ' callers pass), as an Intel (little-endian) number.
+    ' Decimal stands for VB6's 8-byte Currency: the value times 10,000 as a 64-bit integer.
+    Private Sub CopyMemory(ByRef Destination As Decimal, ByRef source As String, ByVal NumBytes As Integer)
+        Destination = BitConverter.ToInt64(FieldEncoding.GetBytes(source), 0) / 10000D
+    End Sub
+    Private Sub CopyMemory(ByRef Destination As Short, ByRef source As String, ByVal NumBytes As Integer)
+        Destination = BitConverter.ToInt16(FieldEncoding.GetBytes(source), 0)
+    End Sub
+    Private Sub CopyMemory(ByRef Destination As Integer, ByRef source As String, ByVal NumBytes As Integer)
+        Destination = BitConverter.ToInt32(FieldEncoding.GetBytes(source), 0)
+    End Sub
 #End Region
 
 

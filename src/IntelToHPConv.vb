@@ -6,12 +6,21 @@ Module IntelToHPConv
     Private Const MAX_DEC_PLACES As Integer = 9
 
     ''' <summary>
-    ''' MKC, MKI and MKL use this to copy a numeric value's bytes into a string of the same length.
+    ''' MKC, MKI and MKL use this to copy a numeric value's bytes into a string of the same length,
+    ''' in Intel (little-endian) order. Decimal stands for VB6's 8-byte Currency: the value times
+    ''' 10,000 as a 64-bit integer.
     ''' </summary>
-    Private Declare Sub CopyMemory Lib "kernel32" Alias "RtlMoveMemory" ( _
-                        ByRef Destination As String, _
-                        ByRef source As String, _
-                        ByVal NumBytes As Integer)
+    Private Sub CopyMemory(ByRef Destination As String, ByRef source As Decimal, ByVal NumBytes As Integer)
+        Destination = FieldEncoding.GetString(BitConverter.GetBytes(CLng(source * 10000)), 0, NumBytes)
+    End Sub
+
+    Private Sub CopyMemory(ByRef Destination As String, ByRef source As Short, ByVal NumBytes As Integer)
+        Destination = FieldEncoding.GetString(BitConverter.GetBytes(source), 0, NumBytes)
+    End Sub
+
+    Private Sub CopyMemory(ByRef Destination As String, ByRef source As Integer, ByVal NumBytes As Integer)
+        Destination = FieldEncoding.GetString(BitConverter.GetBytes(source), 0, NumBytes)
+    End Sub
 
     Public Function MKC(ByRef Value As Decimal) As String
 

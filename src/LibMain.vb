@@ -30,6 +30,12 @@ Module LibMain
     Private mHPLib As HPLib
 
     ''' <summary>
+    ''' Field strings hold one byte a character, as VB's Chr and Asc map them: Windows-1252, the
+    ''' ANSI code page.
+    ''' </summary>
+    Friend ReadOnly FieldEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+
+    ''' <summary>
     ''' ConvLib and HP return Nothing until Main has run.
     ''' </summary>
     Sub Main()
