@@ -137,7 +137,7 @@ Module HPToIntelConv
         On Error GoTo ConvertError
 
         Dim CharArray() As Byte
-        CharArray = System.Text.Encoding.Unicode.GetBytes(StrConv(HPStr, CType(128, VbStrConv)))
+        CharArray = FieldEncoding.GetBytes(HPStr)
         Dim CharArray2() As Byte 'This will hold a byte array CharArray
         ' The upper bound is twice the byte count of the packed field, after CShort rounds; for
         ' S9(11)V99, 13 digits give (13 + 1) / 2 + 0.1 = 7.1, so 7 bytes and an upper bound of 14.
@@ -159,20 +159,23 @@ Module HPToIntelConv
             CharArray2(UBound(CharArray2) - 1) = (HiNibble(CharArray(UBound(CharArray))) + VALUE_OFFSET)
         End If
 
+        ' Places that hold no digit (index 0, the pad of an even count, the last place) stay Chr(0).
+        Dim Digits As String = Replace(FieldEncoding.GetString(CharArray2), vbNullChar, "")
+
         If DigitsRight = 0 Then
             ' Up to nine digits always fit an Integer, since 999,999,999 is below 2,147,483,647;
             ' longer fields go to Decimal.
             If DigitsLeft + DigitsRight <= 9 Then
-                COMP3ToVar = CInt(StrConv(System.Text.Encoding.Unicode.GetString(CharArray2), CType(64, VbStrConv)))
+                COMP3ToVar = CInt(Digits)
             Else
-                COMP3ToVar = CDec(StrConv(System.Text.Encoding.Unicode.GetString(CharArray2), CType(64, VbStrConv)))
+                COMP3ToVar = CDec(Digits)
             End If
         ElseIf DigitsRight <= 4 Then
             'Return Double but conversion is LONG TIMES 10^-dec val 
-            COMP3ToVar = CDec(StrConv(System.Text.Encoding.Unicode.GetString(CharArray2), CType(64, VbStrConv))) / 10 ^ DigitsRight
+            COMP3ToVar = CDec(Digits) / 10 ^ DigitsRight
         ElseIf DigitsRight > 4 Then
             'Return Double but conversion is LONG TIMES 10^-decval
-            COMP3ToVar = CDec(StrConv(System.Text.Encoding.Unicode.GetString(CharArray2), CType(64, VbStrConv))) / 10 ^ DigitsRight
+            COMP3ToVar = CDec(Digits) / 10 ^ DigitsRight
         End If
 
         ' Only a low sign nibble of &HD makes the result negative; any other sign nibble leaves it

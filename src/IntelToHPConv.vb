@@ -324,19 +324,14 @@ ErrorHandler:
         TotalDigits = New String("0", DigitsLeft + DigitsRight)
         ' The sign is dropped here and written later as a nibble. The mask pads with leading
         ' zeros, e.g. -12.3 with 2 and 1 digits formats as "123".
-        Bytes = System.Text.Encoding.Unicode.GetBytes(StrConv(VB6.Format(Math.Abs(Value * (10 ^ DigitsRight)), TotalDigits), CType(128, VbStrConv), 0))
-        ' The 0.1 avoids banker's rounding: for 4 digits, 5 / 2 = 2.5 would round down to 2, but
-        ' 2.6 gives 3.
-        ReDim MyBytes(((DigitsLeft + DigitsRight + 1) / 2) + 0.1)
-        'to 'round up' depending on odd/even
-
-        If TELTANORKernelGlobals_definst.NumLib.IsOdd(UBound(MyBytes)) = True Then
-            ReDim Preserve MyBytes(UBound(MyBytes) + 1)
-        End If
+        Bytes = FieldEncoding.GetBytes(VB6.Format(Math.Abs(Value * (10 ^ DigitsRight)), TotalDigits))
+        ' Two digits a byte, then the sign byte: 4 digits take 3 bytes and 3 digits take 2, so the
+        ' upper bound is half the digit count.
+        ReDim MyBytes((DigitsLeft + DigitsRight) \ 2)
 
         For i = 0 To UBound(MyBytes) - 1
             On Error Resume Next
-            MyBytes(i) = IntelToHPConv.PackBytes(Bytes(i * 2 - 2), Bytes(i * 2 - 1))
+            MyBytes(i) = IntelToHPConv.PackBytes(Bytes(i * 2), Bytes(i * 2 + 1))
             On Error GoTo 0
         Next i
 
@@ -358,7 +353,7 @@ ErrorHandler:
             End If
 
         End If
-        ReturnStr = StrConv(System.Text.Encoding.Unicode.GetString(MyBytes), CType(64, VbStrConv), 0)
+        ReturnStr = FieldEncoding.GetString(MyBytes)
 
         VarToCOMP3 = ReturnStr
 

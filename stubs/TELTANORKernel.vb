@@ -46,10 +46,6 @@ Namespace TELTANORKernel
         Public Function IsEven(ByVal Value As Integer) As Boolean
             Return Value Mod 2 = 0
         End Function
-
-        Public Function IsOdd(ByVal Value As Integer) As Boolean
-            Return Not IsEven(Value)
-        End Function
     End Class
 
 End Namespace
