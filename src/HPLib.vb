@@ -23,7 +23,8 @@ Imports System.Runtime.InteropServices
 	End Property
 	
 	Private Sub Class_Initialize_Renamed() 'UPGRADE_NOTE: Class_Initialize was upgraded to Class_Initialize_Renamed.
-		
+		' VB6 ran LibMain's Sub Main when the DLL was loaded; in .NET the first entry object runs it.
+		If LibMain.ConvLib Is Nothing Then LibMain.Main()
 	End Sub
 
 	Public Sub New()
