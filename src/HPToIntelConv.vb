@@ -228,7 +228,8 @@ ConvertError:
             'the factor.
             COMPToVar = CVC(Work) * 10000 / (10 ^ DigitsRight)
         Else
-            Stop
+            ' Any other length gives Nothing, as an unreadable field does in COMP3ToVar.
+            COMPToVar = Nothing
         End If
     End Function
 

@@ -275,7 +275,7 @@ ErrorHandler:
         Dim curMKCValue As Decimal
 
         ' The field width depends on the total digits: 1 to 4 gives a 2-byte field, 5 to 9 gives 4
-        ' bytes, and over 10 uses MKC. A total of 0 or 10 matches no case and returns Nothing.
+        ' bytes, and 10 or more uses MKC. A total of 0 matches no case and returns Nothing.
         intLenVal = DigitsLeft + DigitsRight
 
         Select Case intLenVal
@@ -287,7 +287,7 @@ ErrorHandler:
             Case 5 To 9
                 int4ByteVal = CInt((Value * (10 ^ DigitsRight)))
                 ReturnStr = StrReverse(MKL(int4ByteVal))
-            Case Is > 10
+            Case Is >= 10
                 ' With two right digits, 123.45 becomes 12345 / 10000 = 1.2345 before MKC.
                 curMKCValue = CDec((Value * (10 ^ DigitsRight)) / 10000)
                 ReturnStr = StrReverse(MKC(curMKCValue))

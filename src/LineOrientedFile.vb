@@ -83,6 +83,8 @@
 		If IsFileOpen() = True Then
 			mLinesRead = 0
 			mStoppedBeforeEnd = False
+			' The file is closed also when a read or a listener raises an error.
+			Try
 			RaiseEvent ReadBegin()
 			' A listener that calls StopReadingFile during ReadLine ends the loop after that line,
 			' and the line still counts in LinesRead.
@@ -93,7 +95,9 @@
 			' This is True whenever StopReadingFile was called, even if that happened on the last
 			' line.
 			RaiseEvent ReadEnd(mStoppedBeforeEnd)
+			Finally
 			CloseFile()
+			End Try
 		End If
 		m_Reading = False
 	End Sub

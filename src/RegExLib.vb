@@ -230,13 +230,13 @@ Friend Module RegExLib
     Public Function RegExpr(ByVal Text As String, ByVal RegularExpression As String, Optional ByVal Flags As ERegExprFlags = ERegExprFlags.reCaseSensitive) As Boolean
         ' Errors raised anywhere during matching, including from DoRegExpr and ProcessParentheses,
         ' land here. A message box is shown and MatchResult is returned, which is False for any
-        ' error raised after it is cleared below.
+        ' error, as it is cleared first.
         On Error GoTo err
+        MatchResult = False
         If (Flags And RegExLib.ERegExprFlags.reSingleline) <> 0 And (Flags And ERegExprFlags.reMultiline) <> 0 Then
             RaiseError("Cannot specify both reSingleLine and reMultiline at the same time.", ERegExprError.RegExprError_InvalidParameter, "RegExpr")
             Exit Function
         End If
-        MatchResult = False
         MatchStart = 0
         MatchEnd = 0
         ' Group numbering in ProcessParentheses counts up from Matches, so Matches has to be zero
@@ -1153,12 +1153,12 @@ exit_proc:
                             Case "W" ' \W [^a-zA-Z0-9]
                                 Range = "^a-zA-Z0-9_?ÿ"
                             Case "t" ' \t tab
-                                NewText = NewText & vbTab
+                                NewText = NewText & "\" & vbTab
                                 Index = Index + 1
                             Case "c" ' \c controll character eg \c (G for Ctrl+G)
                                 '64 = Asc ('@'). 31 = Asc ('Z') - 64.
                                 ' asci (\c(x)) = asci (x) - 64.
-                                If Len(Text) >= 3 Then
+                                If Len(Text) >= Index + 2 Then
                                     ' The letter is read directly after "c". For example, "\cG"
                                     ' gives 71 - 64 = 7.
                                     ControlCharCode = Asc(UCase(Mid(Text, Index + 2, 1))) - 64
@@ -1184,7 +1184,7 @@ exit_proc:
                             Case "S" ' \S [^ \n\f\r\t]
                                 Range = "^ \n" & vbTab & vbCr & vbLf
                             Case "f"
-                                NewText = NewText & "\" & vbLf
+                                NewText = NewText & "\" & vbFormFeed
                                 Index = Index + 1
                             Case "r"
                                 NewText = NewText & "\" & vbCr
@@ -1208,15 +1208,17 @@ exit_proc:
                                 End If
                                 Index = Index + 1
                             Case "0" 'character specified by an octal value [up to 3 characters]
+                                ' TmpHex takes "&O" and the digits after "\0", as "&h" in the
+                                ' hexadecimal case, so Val reads them as octal.
                                 If Mid(Text, Index, 5) Like "\0[0-7][0-7][0-7]" Then
-                                    TmpHex = "&" & Mid(Text, Index + 2, 3)
+                                    TmpHex = "&O" & Mid(Text, Index + 2, 3)
                                     If Val(TmpHex) > &HFFS Then
-                                        TmpHex = "&" & Mid(Text, Index + 2, 3)
+                                        TmpHex = "&O" & Mid(Text, Index + 2, 3)
                                     End If
                                 ElseIf Mid(Text, Index, 4) Like "\0[0-7][0-7]" Then
-                                    TmpHex = "&" & Mid(Text, Index + 2, 3)
+                                    TmpHex = "&O" & Mid(Text, Index + 2, 2)
                                 ElseIf Mid(Text, Index, 3) Like "\0[0-7]" Then
-                                    TmpHex = "&" & Mid(Text, Index + 2, 3)
+                                    TmpHex = "&O" & Mid(Text, Index + 2, 1)
                                 Else
                                     TmpHex = "&0"
                                 End If
@@ -1225,7 +1227,7 @@ exit_proc:
                                         MessageStyle, "ExpandEspaces")
                                 Else
                                     NewText = NewText & GetRegExprChar(CByte(Val(TmpHex)))
-                                    Index = Index + Len(TmpHex)
+                                    Index = Index + Len(TmpHex) - 1
                                 End If
                             Case "x" 'character specified by a hexadecimal value
                                 ' One or two hex digits are read. For example, "\x41" becomes "A",
@@ -1534,7 +1536,7 @@ exit_proc:
                         MsgBox("Invalid extended regular expression syntax" & RegExpr, 20052, "ProcessParentheses")
                     Else
                         'No closing ")", error.
-                        MsgBox("Invalid regular expressionA closing ) expected" & _
+                        RaiseError("Invalid regular expressionA closing ) expected" & _
                             GetPrintableRegExpr(Expression & RegExpr & Expr), 20052, "ProcessParentheses")
                         Expression = Expression & RegExpr
                     End If
@@ -1550,7 +1552,7 @@ exit_proc:
                         Expression = Expression & RegExpr
                     Else
                         'No closing ], an error.
-                        MsgBox("Invalid regular expressionA closing ] expected.", 20052, "ProcessParentheses")
+                        RaiseError("Invalid regular expressionA closing ] expected.", 20052, "ProcessParentheses")
                     End If
                 Case Else
                     Expression = Expression & Left(Expr, 1)
@@ -1777,8 +1779,9 @@ exit_proc:
         ByRef StartIndex As Integer, ByRef Length As Integer, ByRef NewLength As Integer)
 
         ' A boundary strictly inside the replaced span, not on its first or last character,
-        ' invalidates that match and zeroes its positions. Boundaries after the span move by
-        ' NewLength - Length, and boundaries at or before its last character stay where they are.
+        ' invalidates that match and zeroes its positions. A start after the span, and an end on or
+        ' after its last character and not before the span, move by NewLength - Length; the others
+        ' stay where they are.
         If (MatchStart > StartIndex And MatchStart < StartIndex + Length - 1) Or _
                 (MatchEnd > StartIndex And MatchEnd < StartIndex + Length - 1) Then
             'Substitution string is being substituted on or within a match
@@ -1791,7 +1794,7 @@ exit_proc:
             If MatchStart > StartIndex + Length - 1 Then
                 MatchStart = MatchStart + NewLength - Length
             End If
-            If MatchEnd > StartIndex + Length - 1 Then
+            If MatchEnd >= StartIndex And MatchEnd >= StartIndex + Length - 1 Then
                 MatchEnd = MatchEnd + NewLength - Length
             End If
         End If

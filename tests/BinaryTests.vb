@@ -19,6 +19,8 @@ Public Class BinaryTests
         Assert.Equal(Field("04 D2"), Conv.VarToCOMP(1234, 4, 0))
         Assert.Equal(Field("00 07 45 A9"), Conv.VarToCOMP(4765.85, 7, 2))
         Assert.Equal(Field("00 00 00 00 00 00 30 39"), Conv.VarToCOMP(123.45, 11, 2))
+        ' Ten digits take the 8-byte field too.
+        Assert.Equal(Field("00 00 00 00 49 96 02 D2"), Conv.VarToCOMP(12345678.9, 8, 2))
     End Sub
 
     <Fact>

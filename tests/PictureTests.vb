@@ -28,4 +28,10 @@ Public Class PictureTests
         Assert.Equal("abXcd", RegExLib.RegExprSubst("X", RegExLib.ERegExprResultType.reMatch02))
         Assert.False(RegExLib.RegExpr("abc", "^b"))
     End Sub
+
+    <Fact>
+    Public Sub EscapesMatchTheirCharacters()
+        Assert.True(RegExLib.RegExpr("a" & vbTab & "b", "a\tb"))
+        Assert.True(RegExLib.RegExpr("A" & vbLf & "B", "\0101\012B"))
+    End Sub
 End Class
