@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 3 and 4, and the COMP parts of 7 to 10: COMP binary fields, most significant byte first.
+''' COMP binary fields, most significant byte first, and the dates and times held in them.
 ''' </summary>
 Public Class BinaryTests
     Private ReadOnly Conv As New ConvLib

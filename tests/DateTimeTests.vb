@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 7 to 10, display-number parts: HP dates and times to Dates and back.
+''' HP dates and times as display numbers to Dates and back.
 ''' </summary>
 Public Class DateTimeTests
     Private ReadOnly Conv As New ConvLib

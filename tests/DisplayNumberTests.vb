@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 1 and 2: HP display numbers, the last digit carrying the sign, to values and back.
+''' HP display numbers, the last digit carrying the sign, to values and back.
 ''' </summary>
 Public Class DisplayNumberTests
     Private ReadOnly Conv As New ConvLib

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 14: the entry object that COM callers create hands on working ConvLibs.
+''' The entry object that COM callers create hands on working ConvLibs.
 ''' </summary>
 Public Class GlobalsTests
     <Fact>

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 15: LineOrientedFile reads a text file line by line and tells its listener by events.
+''' LineOrientedFile reads a text file line by line and tells its listener by events.
 ''' </summary>
 Public Class LineOrientedFileTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Jobs 5 and 6: COMP-3 packed fields, two digits a byte and the sign in the last low nibble.
+''' COMP-3 packed fields, two digits a byte and the sign in the last low nibble.
 ''' </summary>
 Public Class PackedTests
     Private ReadOnly Conv As New ConvLib

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 16: the COBOL picture helpers, which run on RegExLib.
+''' The COBOL picture helpers, which run on RegExLib.
 ''' </summary>
 Public Class PictureTests
     <Fact>

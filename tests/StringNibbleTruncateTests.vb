@@ -2,7 +2,7 @@ Imports Xunit
 Imports TELTANORConstants
 
 ''' <summary>
-''' Jobs 11 to 13: strings, packed nibbles and truncation toward zero.
+''' Strings, packed nibbles and truncation toward zero.
 ''' </summary>
 Public Class StringNibbleTruncateTests
     Private ReadOnly Conv As New ConvLib
