@@ -1533,11 +1533,11 @@ exit_proc:
                         RegExpr = ProcessParentheses(RegExpr, "")
                         Expression = Expression & "(" & Quantifier & CurrentChar & RegExpr & CurrentChar & ")"
                     ElseIf RegExpr Like "([?]*)" Then 'Unrecognized extended syntax.
-                        MsgBox("Invalid extended regular expression syntax" & RegExpr, 20052, "ProcessParentheses")
+                        MsgBox("Invalid extended regular expression syntax" & RegExpr, ERegExprError.RegExprError_InvalidRegExpr, "ProcessParentheses")
                     Else
                         'No closing ")", error.
                         RaiseError("Invalid regular expressionA closing ) expected" & _
-                            GetPrintableRegExpr(Expression & RegExpr & Expr), 20052, "ProcessParentheses")
+                            GetPrintableRegExpr(Expression & RegExpr & Expr), ERegExprError.RegExprError_InvalidRegExpr, "ProcessParentheses")
                         Expression = Expression & RegExpr
                     End If
                 Case "\"
@@ -1552,7 +1552,7 @@ exit_proc:
                         Expression = Expression & RegExpr
                     Else
                         'No closing ], an error.
-                        RaiseError("Invalid regular expressionA closing ] expected.", 20052, "ProcessParentheses")
+                        RaiseError("Invalid regular expressionA closing ] expected.", ERegExprError.RegExprError_InvalidRegExpr, "ProcessParentheses")
                     End If
                 Case Else
                     Expression = Expression & Left(Expr, 1)
