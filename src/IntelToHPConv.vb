@@ -104,9 +104,6 @@ Module IntelToHPConv
 
         Dim strPICStr As String
         Dim strTempStr As String
-        Dim qsoStrLib As TELTANORKernel.StrLib
-
-        qsoStrLib = TELTANORKernelGlobals_definst.StrLib
 
         strPICStr = PICStr
         ' Replace is case-sensitive, so a lowercase "s" or "v" is left in the mask.
@@ -125,7 +122,6 @@ Module IntelToHPConv
             strPICStr = RegExLib.RegExprSubst(strTempStr, RegExLib.ERegExprResultType.reMatch)
         Loop
 
-        qsoStrLib = Nothing
         HPFmtStrFromPIC = strPICStr
 
     End Function

@@ -109,10 +109,7 @@
 	#Region "Private Methods (All inherited from original FileUtil class)"
 	
 	Private Sub CloseFile()
-		Dim iFiles(0) As Integer
-		
-		iFiles(0) = mhFile
-		FileClose(iFiles)
+		FileClose(mhFile)
 		mhFile = 0
 	End Sub
 	

@@ -268,7 +268,7 @@ err:
     End Function
 
     Public Function RegExprResult(Optional ByVal ResultType As ERegExprResultType = ERegExprResultType.reMatch) As Object
-        Dim StartIndex, Length, CIdx As Integer
+        Dim Length, CIdx As Integer
         ' If matching was successful...
         '
         On Error GoTo err
@@ -578,7 +578,6 @@ exit_proc:
         Dim RegExprChar, CurrentChar, OneRegExpr As String
         Dim RightPart As String
         Dim QuantifierKey As String
-        Dim MatchNr As Short
         Dim ThisMatch As String
         Dim MoreAvailable As Boolean
         Dim CharCount, Count1, Count2 As Short
@@ -1009,7 +1008,7 @@ exit_proc:
         'the current character.
         '
         Dim WinnerLen As Short
-        Dim CurrentChar, EndChar, TmpChar As String
+        Dim CurrentChar, EndChar As String
         Dim Match, IsNegated As Boolean
         Dim Char1 As New VB6.FixedLengthString(1)
         ' Char2 holds two characters so that a "\n" entry, expanded to the CrLf pair, can be
@@ -1128,7 +1127,6 @@ exit_proc:
         Dim NewText As String
         Dim Index As Short
         Dim ControlCharCode As Short
-        Dim TmpEscape As String
         Dim StartSquareBracket, IsInQuote As Boolean
         Dim MessageStyle As Object
         Dim Range As String
@@ -1477,10 +1475,10 @@ exit_proc:
         'value as [UntilExpr]. This is the "sub-expression" in the C Regexp sense of
         ' (), not in the RegExpr sense of GetNextRegExpr()
         '
-        Dim RegExpr, RegExpr2, CurrentChar As String
+        Dim RegExpr, CurrentChar As String
         Dim Quantifier As String
         Dim Expression As String
-        Dim IsExtended, OKMatch As Boolean
+        Dim OKMatch As Boolean
         ' Processing stops once Expr is no longer than UntilExpr; with "" it runs to the end.
         Do While Len(Expr) > Len(UntilExpr)
             Select Case Left(Expr, 1)
