@@ -101,9 +101,9 @@ Module LibMain
                 ' next year rather than an error. Non-numeric parts raise an error and reach
                 ' ErrorHandler.
                 DateFromYrMoDyStr = DateSerial( _
-                                        CInt(CShort(Mid(YMDStr, 1, 4))) _
-                                        , CInt(CShort(Mid(YMDStr, 5, 2))) _
-                                        , CInt(CShort(Mid(YMDStr, 7, 2))) _
+                                        CShort(Mid(YMDStr, 1, 4)) _
+                                        , CShort(Mid(YMDStr, 5, 2)) _
+                                        , CShort(Mid(YMDStr, 7, 2)) _
                                         )
 
             End If
@@ -127,9 +127,9 @@ Module LibMain
             End If
 
             DateFromYrMoDyStr = DateSerial( _
-                        CInt(IntCent + CShort(Mid(YMDStr, 1, 2))) _
-                        , CInt(CShort(Mid(YMDStr, 3, 2))) _
-                        , CInt(CShort(Mid(YMDStr, 5, 2))) _
+                        IntCent + CShort(Mid(YMDStr, 1, 2)) _
+                        , CShort(Mid(YMDStr, 3, 2)) _
+                        , CShort(Mid(YMDStr, 5, 2)) _
                         )
             Exit Function
 
@@ -154,7 +154,7 @@ ErrorHandler:
         '   &H0F = 00001111
         '-- basic conversion using the &H0F mask... only one argument here!
 
-        HiNibble = CByte((CInt(Value \ 16) And &HF))
+        HiNibble = CByte((Value \ 16) And &HF)
 
 
     End Function
@@ -194,7 +194,7 @@ ErrorHandler:
 
         If Len(TimeStr) = 4 Then
             ' TimeSerial carries minutes over 59 into the hour instead of failing.
-            timeTemp = TimeSerial(CInt(CShort(Mid(TimeStr, 1, 2))), CInt(CShort(Mid(TimeStr, 3, 2))), 0)
+            timeTemp = TimeSerial(CShort(Mid(TimeStr, 1, 2)), CShort(Mid(TimeStr, 3, 2)), 0)
             TimeFromHHMMStr = timeTemp
         End If
 
