@@ -583,7 +583,7 @@ exit_proc:
         Dim CharCount, Count1, Count2 As Short
         Dim ThisText As String
         Dim NoQuestionMark As Boolean
-        Dim LazyMatch As Boolean
+        Dim IsNegated As Boolean
         Dim Backup() As TMatch
 
         ' An empty expression matches without consuming anything, and every rewritten chain ends
@@ -804,8 +804,7 @@ exit_proc:
                 Case ""
                     ' (?...) Extended regex syntax and embedded modifiers.
                     If OneRegExpr Like "([?]=*)" Or OneRegExpr Like "([?]!*)" Then
-                        ' LazyMatch is reused here as the negative-assertion flag.
-                        LazyMatch = OneRegExpr Like "([?]!*)"
+                        IsNegated = OneRegExpr Like "([?]!*)"
                         '
                         '(?=x)y Match x but do not consume. Match y if x matched.
                         '
@@ -814,7 +813,7 @@ exit_proc:
                         ' The look-ahead runs on a copy and its remaining text is dropped, so it
                         ' consumes nothing. Groups recorded inside it are kept.
                         MoreAvailable = DoRegExpr(ThisText, OneRegExpr)
-                        If LazyMatch Then 'Negative look-ahead assertion.
+                        If IsNegated Then 'Negative look-ahead assertion.
                             MoreAvailable = Not MoreAvailable
                         End If
                         If MoreAvailable Then
@@ -1007,16 +1006,16 @@ exit_proc:
         'MatchSquareBrackets () checks that there is a string within the brackets which matches
         'the current character.
         '
-        Dim WinnerLen As Short
+        Dim Index As Short
         Dim CurrentChar, EndChar As String
         Dim Match, IsNegated As Boolean
         Dim Char1 As New VB6.FixedLengthString(1)
         ' Char2 holds two characters so that a "\n" entry, expanded to the CrLf pair, can be
         ' compared with the next two characters of Text.
         Dim Char2 As New VB6.FixedLengthString(2)
-        Dim WinnerLen1 As Byte
+        Dim MatchLength As Byte
 
-        WinnerLen1 = 1
+        MatchLength = 1
         'Remove the outer [] from [Expression]
         Expression = Mid(Expression, 2, Len(Expression) - 2)
 
@@ -1041,14 +1040,14 @@ exit_proc:
         '
         'Go through Expression looking for a match
         '
-        Do While WinnerLen < Len(Expression)
-            WinnerLen = WinnerLen + 1
-            CurrentChar = Mid(Expression, WinnerLen, 1)
+        Do While Index < Len(Expression)
+            Index = Index + 1
+            CurrentChar = Mid(Expression, Index, 1)
             ' Inside the class, "\n" stands for the CrLf pair and any other escaped character is
             ' taken literally, for example "\]".
-            If CurrentChar = "\" And WinnerLen < Len(Expression) Then
-                WinnerLen = WinnerLen + 1
-                CurrentChar = Mid(Expression, WinnerLen, 1)
+            If CurrentChar = "\" And Index < Len(Expression) Then
+                Index = Index + 1
+                CurrentChar = Mid(Expression, Index, 1)
                 If LCase(CurrentChar) = "n" Then
                     CurrentChar = NewLine
                 End If
@@ -1056,12 +1055,12 @@ exit_proc:
             If (FlagsInUse And ERegExprFlags.reCaseInsensitive) <> 0 Then CurrentChar = LCase(CurrentChar)
 
             'Check for range
-            If Mid(Expression, WinnerLen + 1, 1) = "-" And Len(Expression) >= WinnerLen + 2 Then
-                EndChar = Mid(Expression, WinnerLen + 2, 1)
+            If Mid(Expression, Index + 1, 1) = "-" And Len(Expression) >= Index + 2 Then
+                EndChar = Mid(Expression, Index + 2, 1)
                 'Check for backslash quote
-                If EndChar = "\" And WinnerLen + 2 < Len(Expression) Then
-                    WinnerLen = WinnerLen + 1
-                    EndChar = Mid(Expression, WinnerLen + 2, 1)
+                If EndChar = "\" And Index + 2 < Len(Expression) Then
+                    Index = Index + 1
+                    EndChar = Mid(Expression, Index + 2, 1)
                     If LCase(EndChar) = "n" Then EndChar = NewLine
                 End If
 
@@ -1084,7 +1083,7 @@ exit_proc:
                             "]", ERegExprError.RegExprError_InvalidRange, "MatchSquareBrackets")
                     End If
                     'Jump past the end of range
-                    WinnerLen = WinnerLen + 2
+                    Index = Index + 2
                 End If
 
             Else 'Plain character, no range
@@ -1097,7 +1096,7 @@ exit_proc:
                     Case 2
                         If CurrentChar = Char2.Value Then
                             Match = True
-                            WinnerLen1 = 2 'Two-char match.
+                            MatchLength = 2 'Two-char match.
                             Exit Do
                         End If
                     Case Else
@@ -1113,7 +1112,7 @@ exit_proc:
         MatchSquareBrackets = Match
 
         'Remove the chars that matched in Text.
-        If Match Then Text = Mid(Text, WinnerLen1 + 1)
+        If Match Then Text = Mid(Text, MatchLength + 1)
     End Function
     '
     '------------------------------------------
